@@ -754,7 +754,7 @@ Errore:
 
                 If PROT.EseguiInstruzione("id", serialnumber, dummy) Then
 
-                    PROT.CloseSerial()
+                    If Not ComPortForEverOpen Then PROT.CloseSerial()
 
                     Return vbNewLine & "Fw:" & ver & vbNewLine & "Serial Number:" & serialnumber & _
                             vbNewLine & "Dll file: 5.0.0.2" & vbNewLine

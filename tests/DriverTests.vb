@@ -1,0 +1,65 @@
+''' <summary>
+''' Jobs 1, 2, 3 and 10 through clsDriver as the calibration program calls it, the stand-in
+''' calibrator on the other end of the port.
+''' </summary>
+Public Class DriverTests
+
+    <Fact>
+    Public Sub IsDriverNamesTheDriverOnlyWhenACalibratorAnswers()
+        Dim driver As EiDriver = New clsDriver
+
+        Using New CalibratorPort(5)
+            Assert.True(driver.setCom(5, "9600"))
+            Assert.Equal("microCal20", driver.IsDriver)
+
+            driver.setCom(9, "9600")
+            Assert.Equal("", driver.IsDriver)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub getSNAndGetVersionCarryTheFirmwareAndSerialNumber()
+        Dim driver As EiDriver = New clsDriver
+
+        Using New CalibratorPort(5, "ver=6.123 id=A123")
+            driver.setCom(5, "9600")
+
+            Assert.Contains("Fw:6.123" & vbNewLine & "Serial Number:A123", driver.getSN(1))
+            Assert.StartsWith(driver.getSN(0) & vbNewLine & "Dll version :", driver.getVersion)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AppPathDebugLogsTheDateAndEachExchange()
+        Dim driver As EiDriver = New clsDriver
+        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName)
+
+        IO.Directory.CreateDirectory(folder)
+        Using New CalibratorPort(5, "id=A123")
+            driver.setCom(5, "9600")
+            driver.AppPathDebug = folder
+            Assert.NotEqual("", driver.getSN(0))
+            driver.AppPathDebug = ""
+        End Using
+
+        Dim log As String = IO.File.ReadAllText(IO.Path.Combine(folder, "DebugMC20.txt"))
+        Assert.StartsWith(Today.ToLongDateString, log)
+        Assert.Contains("strtx:ver" & vbCr & "sResponse:7.010", log)
+        Assert.Contains("strtx:id" & vbCr & "sResponse:A123", log)
+    End Sub
+
+    <Fact>
+    Public Sub setComWithTrueKeepsThePortOpenAcrossCalls()
+        Dim driver As EiDriver = New clsDriver
+
+        Using New CalibratorPort(6, "id=A123")
+            Assert.True(driver.setCom(6, "9600", True))
+            ' Without its link the port could not be opened again: each call goes on the open one.
+            IO.File.Delete("COM6")
+
+            Assert.Contains("Serial Number:A123", driver.getVersion)
+            Assert.Equal("microCal20", driver.IsDriver)
+        End Using
+    End Sub
+
+End Class
