@@ -8,7 +8,7 @@ Friend Class ClsCom20
     Public Baudrate As String
     Public ComPort As Byte
     ''' <summary>
-    ''' Milliseconds that Tx waits for the whole reply.
+    ''' Milliseconds that Tx waits for the whole reply, and that a write may take.
     ''' </summary>
     Public Timeout As Integer = 2000
     Public DTR As Boolean
@@ -18,13 +18,11 @@ Friend Class ClsCom20
     ''' Returns False when the port cannot be opened.
     ''' </summary>
     Public Function OpenCom() As Boolean
-        CloseCom()
-
         Try
-            mPort = New IO.Ports.SerialPort("COM" & ComPort, CInt(Baudrate), IO.Ports.Parity.None, 8, IO.Ports.StopBits.One)
+            mPort = New IO.Ports.SerialPort("COM" & ComPort, CInt(Baudrate), IO.Ports.Parity.None, 8, _
+                                            IO.Ports.StopBits.One)
             mPort.DtrEnable = DTR
             mPort.RtsEnable = RTS
-            mPort.ReadTimeout = Timeout
             mPort.WriteTimeout = Timeout
             mPort.Open()
             Return True
