@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The serial port of MCAL_PROT: "COM" & ComPort, 8 data bits, no parity, one stop bit. Baudrate,
-''' DTR, RTS and Timeout take effect when the port is opened.
+''' DTR and RTS take effect when the port is opened.
 ''' </summary>
 Friend Class ClsCom20
     Private mPort As IO.Ports.SerialPort
