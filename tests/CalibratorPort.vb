@@ -3,21 +3,24 @@
 
 ''' <summary>
 ''' Starts the stand-in calibrator with the given settings, joined by socat to a pseudo terminal
-''' linked as COM&lt;port&gt; in the working folder, where the driver opens it. Dispose stops it.
+''' linked as COM&lt;port&gt; in the working folder, where the driver opens it. Its standard error, one
+''' line per command received, goes to a file that Received reads. Dispose stops it.
 ''' </summary>
 Public Class CalibratorPort
     Implements IDisposable
 
     Private ReadOnly link As String
     Private ReadOnly socat As Process
+    Private ReadOnly log As String = IO.Path.GetTempFileName
 
     Public Sub New(ByVal port As Byte, Optional ByVal settings As String = "")
         Dim start As New ProcessStartInfo("socat")
 
         link = "COM" & port
         IO.File.Delete(link)
-        start.Arguments = "pty,raw,echo=0,link=" & link & " ""EXEC:mono " & _
-            IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Calibrator.exe") & " " & settings & """"
+        start.Arguments = "pty,raw,echo=0,link=" & link & " ""SYSTEM:exec mono " & _
+            IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Calibrator.exe") & " " & settings & _
+            " 2>" & log & """"
         start.UseShellExecute = False
         socat = Process.Start(start)
 
@@ -26,9 +29,19 @@ Public Class CalibratorPort
         Loop
     End Sub
 
+    ''' <summary>
+    ''' The commands received so far. The calibrator writes each one before it answers.
+    ''' </summary>
+    Public ReadOnly Property Received() As String()
+        Get
+            Return IO.File.ReadAllLines(log)
+        End Get
+    End Property
+
     Public Sub Dispose() Implements IDisposable.Dispose
         socat.Kill()
         socat.WaitForExit()
         IO.File.Delete(link)
+        IO.File.Delete(log)
     End Sub
 End Class
