@@ -2,16 +2,19 @@
 # make run PORT=5 CAL="id=A123 1=0.15": the example host, joined to the stand-in calibrator on COM<PORT>.
 PORT ?= 5
 CAL ?=
-ENV = LD_PRELOAD=$(CURDIR)/stubs/ptymodem.so MONO_IOMAP=all
+ENV = LD_PRELOAD=$(CURDIR)/stubs/ptymodem.so LD_LIBRARY_PATH=$(CURDIR)/stubs MONO_IOMAP=all
 BUILD = dotnet build --nologo -v q
 
 stubs/ptymodem.so: stubs/ptymodem.c
 	gcc -shared -fPIC -o $@ $< -ldl
 
-test: stubs/ptymodem.so
+stubs/libkernel32.so: stubs/kernel32.c
+	gcc -shared -fPIC -o $@ $<
+
+test: stubs/ptymodem.so stubs/libkernel32.so
 	$(ENV) dotnet test tests
 
-run: stubs/ptymodem.so
+run: stubs/ptymodem.so stubs/libkernel32.so
 	$(BUILD) example
 	$(BUILD) stubs/Calibrator
 	cd example/bin/Debug/net48 && rm -f COM$(PORT) && \

@@ -131,6 +131,7 @@ Public Class clsDriver
 
         Try
             scaleinfo = ""
+            sPressureChn = ""
             pstepvalue = stepvalue
 
             pClose = False
@@ -634,9 +635,9 @@ Errore:
 
                 If Not ComPortForEverOpen Then PROT.OpenSerial(2000)
 
-                ' sPressureChn is assigned only on pressure scales, and the value always starts
-                ' with "p". Once a pressure scale has been set, every later read goes to that port
-                ' whatever muxchn is.
+                ' sPressureChn is set only by a pressure setChn, and the value always starts with
+                ' "p". Every setChn clears it first, so after a pressure scale, and only then, the
+                ' read goes to that port whatever muxchn is.
                 If Left(sPressureChn, 1) = "p" Then
 
                     instruzione = "in " & sPressureChn
