@@ -840,7 +840,7 @@ Errore:
 
         boolNewFw = False
 
-        If CInt(IsNumeric(ver.Substring(1, 1))) > 5 Then
+        If IsNumeric(ver.Substring(0, 1)) AndAlso CInt(ver.Substring(0, 1)) > 5 Then
 
             boolNewFw = True
 
@@ -858,9 +858,9 @@ Errore:
 
         If Not ComPortForEverOpen Then PROT.CloseSerial()
 
-        ' Success requires the third argument of the format exchange to come back empty. "-99" and
+        ' Success requires the format exchange to set its errcode to "-1" (CH_OKRESP). "-99" and
         ' "-999" make sure that a failed exchange, or a format that was never sent, returns False.
-        If dummy = "" Then
+        If dummy = "-1" Then
 
             Return True
 

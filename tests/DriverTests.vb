@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 1, 2, 3 and 10 through clsDriver as the calibration program calls it, the stand-in
+''' Jobs 1, 2, 3, 8 and 10 through clsDriver as the calibration program calls it, the stand-in
 ''' calibrator on the other end of the port.
 ''' </summary>
 Public Class DriverTests
@@ -59,6 +59,33 @@ Public Class DriverTests
 
             Assert.Contains("Serial Number:A123", driver.getVersion)
             Assert.Equal("microCal20", driver.IsDriver)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FormatWithTheRightPasswordMakesTheCalibratorForgetItsChannels()
+        Dim driver As EiDriver = New clsDriver
+
+        Using New CalibratorPort(5, "pwd=secret")
+            driver.setCom(5, "9600")
+            driver.setChn(1, 1, 60, 0, 0, 2, 1, 0, 0, 0, 0, 0, 0)
+
+            Assert.True(driver.Format("secret"))
+            Assert.Equal("off", driver.getStatus(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FormatFailsOnAWrongPasswordAndIsNotSentToFirmware5()
+        Dim driver As EiDriver = New clsDriver
+
+        Using New CalibratorPort(5, "pwd=secret")
+            driver.setCom(5, "9600")
+            Assert.False(driver.Format("wrong"))
+        End Using
+        Using cal As New CalibratorPort(5, "ver=5.900 pwd=secret")
+            Assert.False(driver.Format("secret"))
+            Assert.Equal(New String() {"ver"}, cal.Received)
         End Using
     End Sub
 
