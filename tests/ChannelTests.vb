@@ -97,18 +97,4 @@ Public Class ChannelTests
         Assert.False(driver.setChn(1, 1, 10, 0, 0, 2, 0, 0, 0, 0, 0, 0, 0))
     End Sub
 
-    ''' <summary>
-    ''' Makes the calls under a comma culture, where Double.ToString writes 0.15 as "0,15".
-    ''' </summary>
-    Private Sub InItalian(ByVal calls As Action)
-        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
-        Try
-            calls()
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = culture
-        End Try
-    End Sub
-
 End Class

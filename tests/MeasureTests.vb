@@ -47,20 +47,11 @@ Public Class MeasureTests
     <Fact>
     Public Sub getMeasureReadsTheCalibratorsDotUnderACommaCulture()
         Dim driver As EiDriver = New clsDriver
-        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-        Dim numeric As String = Environment.GetEnvironmentVariable("LC_NUMERIC")
 
         Using New CalibratorPort(5, "1=0.15")
             driver.setCom(5, "9600")
             driver.setChn(1, 1, 12, 0, 0, 2, 0, 0, 0, 0, 0, 0, 0)
-            Environment.SetEnvironmentVariable("LC_NUMERIC", "it_IT.UTF-8")
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
-            Try
-                driver.getMeasure(1, 1, 0, measure, errornum)
-            Finally
-                Threading.Thread.CurrentThread.CurrentCulture = culture
-                Environment.SetEnvironmentVariable("LC_NUMERIC", numeric)
-            End Try
+            InItalian(Sub() driver.getMeasure(1, 1, 0, measure, errornum))
 
             Assert.Equal(0.15, measure(0))
         End Using
