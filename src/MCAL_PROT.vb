@@ -136,13 +136,13 @@ Friend Class MCAL_PROT
 
             errcode = CH_TIMEOUTRX
 
-            ' After three tries without "OK", the function returns False with errcode set to
-            ' CH_TIMEOUTRX.
+            ' After three tries without "OK", the function logs them and returns False with errcode
+            ' set to CH_TIMEOUTRX.
             nretry = nretry + 1
             ' The log text grows with each try's reply and the attempt count.
             sInstruzioneClass = sInstruzioneClass & "Rx<" & sResponse & ">;" & "volte=" & CStr(nretry)
 
-            If errcode <> CH_TIMEOUTRX Then
+            If nretry = 3 Then
                 Dim sDebug As String
                 sDebug = "ReadFalse:" & sInstruzioneClass
                 Write_File(sDebug)

@@ -745,7 +745,7 @@ Errore:
             Dim ver As String
             If Not PROT.EseguiInstruzione("ver", ver, dummy) Then
 
-                PROT.CloseSerial()
+                If Not ComPortForEverOpen Then PROT.CloseSerial()
 
                 Return ""
 
@@ -789,7 +789,7 @@ Errore:
 
             If Not PROT.EseguiInstruzione("status " & muxchn.ToString, myStat, dummy) Then
 
-                PROT.CloseSerial()
+                If Not ComPortForEverOpen Then PROT.CloseSerial()
 
                 Return ""
 
@@ -840,7 +840,9 @@ Errore:
 
         boolNewFw = False
 
-        If IsNumeric(ver.Substring(0, 1)) AndAlso CInt(ver.Substring(0, 1)) > 5 Then
+        ' Left, unlike Substring, gives "" for no or an empty version reply, so Format goes on to
+        ' close the port and return False.
+        If IsNumeric(Left(ver, 1)) AndAlso CInt(Left(ver, 1)) > 5 Then
 
             boolNewFw = True
 

@@ -4,7 +4,8 @@
 ''' <summary>
 ''' Starts the stand-in calibrator with the given settings, joined by socat to a pseudo terminal
 ''' linked as COM&lt;port&gt; in the working folder, where the driver opens it. Its standard error, one
-''' line per command received, goes to a file that Received reads. Dispose stops it.
+''' line per command received, goes to a file that Received reads. Pause and Resume hold its
+''' answers back for a while; Dispose stops it.
 ''' </summary>
 Public Class CalibratorPort
     Implements IDisposable
@@ -37,6 +38,25 @@ Public Class CalibratorPort
             Return IO.File.ReadAllLines(log)
         End Get
     End Property
+
+    ''' <summary>
+    ''' Stops socat, so the calibrator gives no answer until Resume.
+    ''' </summary>
+    Public Sub Pause()
+        Signal("STOP")
+    End Sub
+
+    ''' <summary>
+    ''' Lets socat go on, and waits while the calibrator answers what was sent meanwhile.
+    ''' </summary>
+    Public Sub [Resume]()
+        Signal("CONT")
+        Threading.Thread.Sleep(1000)
+    End Sub
+
+    Private Sub Signal(ByVal name As String)
+        Process.Start("kill", "-" & name & " " & socat.Id).WaitForExit()
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         socat.Kill()

@@ -52,13 +52,20 @@ Public Class DriverTests
     Public Sub setComWithTrueKeepsThePortOpenAcrossCalls()
         Dim driver As EiDriver = New clsDriver
 
-        Using New CalibratorPort(6, "id=A123")
+        Using cal As New CalibratorPort(6, "id=A123")
             Assert.True(driver.setCom(6, "9600", True))
             ' Without its link the port could not be opened again: each call goes on the open one.
             IO.File.Delete("COM6")
 
             Assert.Contains("Serial Number:A123", driver.getVersion)
             Assert.Equal("microCal20", driver.IsDriver)
+            ' Calls that get no answer leave it open too.
+            cal.Pause()
+            Assert.Equal("", driver.getStatus(1))
+            Assert.Equal("", driver.getSN(0))
+            cal.Resume()
+            Assert.Equal("off", driver.getStatus(1))
+            Assert.Contains("Serial Number:A123", driver.getSN(0))
         End Using
     End Sub
 
@@ -76,7 +83,7 @@ Public Class DriverTests
     End Sub
 
     <Fact>
-    Public Sub FormatFailsOnAWrongPasswordAndIsNotSentToFirmware5()
+    Public Sub FormatFailsOnAWrongPasswordOrNoVersionAndIsNotSentToFirmware5()
         Dim driver As EiDriver = New clsDriver
 
         Using New CalibratorPort(5, "pwd=secret")
@@ -87,6 +94,7 @@ Public Class DriverTests
             Assert.False(driver.Format("secret"))
             Assert.Equal(New String() {"ver"}, cal.Received)
         End Using
+        Assert.False(driver.Format("secret"))
     End Sub
 
 End Class
