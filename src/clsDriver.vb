@@ -17,7 +17,7 @@ Public Class clsDriver
     Private mBaudRate As String
     Private PMuxChn As Int16
     Private pstepvalue As Double
-    Private sfondo() As String
+    Private sFondo() As String
     Private PROT As New MCAL_PROT
     Private ComPortForEverOpen As Boolean = False
 
@@ -155,37 +155,34 @@ Public Class clsDriver
 
             PMuxChn = muxchn
 
-            Dim ff As Double
-            ff = scale
-
             ' scale is read as decimal digits: the first digit picks the quantity and the last
             ' digit picks the range within it, so 12 gives voltage on the 20V range. A
             ' single-digit scale such as 5 fills both entries with "5", and any middle digit of a
             ' three-digit scale is ignored.
-            ReDim sfondo(1)                           'sfondo(0) = Fondo 
+            ReDim sFondo(1)                           'sFondo(0) = Fondo 
 
-            sFondo(0) = Left(ff, 1)                    'sfondo(1) = Stile  
+            sFondo(0) = Left(scale, 1)                'sFondo(1) = Stile  
 
-            sFondo(1) = Right(ff, 1)
+            sFondo(1) = Right(scale, 1)
 
-            scale = (sfondo(0) & sFondo(1))
+            scale = (sFondo(0) & sFondo(1))
 
-            Select Case CInt(sfondo(0))
+            Select Case CInt(sFondo(0))
 
                 '1 = voltage
                 Case 1
 
-                    Select Case CStr(sfondo(1))
+                    Select Case sFondo(1)
 
-                        Case CStr(0)
+                        Case "0"
                             instruzione = instruzione + "200mV"
                             ' On the 200mV and 2V ranges stepvalue is taken in mV and sent in V,
                             ' so 150 becomes 0.15. The 20V range is sent unchanged.
                             stepvalue = stepvalue / 1000
-                        Case CStr(1)
+                        Case "1"
                             instruzione = instruzione + "2V"
                             stepvalue = stepvalue / 1000
-                        Case CStr(2)
+                        Case "2"
                             instruzione = instruzione + "20V"
 
                     End Select
@@ -208,12 +205,12 @@ Public Class clsDriver
                     '3 = Ohm
                 Case 3
 
-                    Select Case CStr(sfondo(1))
+                    Select Case sFondo(1)
 
-                        Case CStr(0)
+                        Case "0"
 
                             instruzione = instruzione + "500Ohm"
-                        Case CStr(1)
+                        Case "1"
                             instruzione = instruzione + "5KOhm"
                             ' The 5KOhm range takes stepvalue in kOhm and sends Ohm, so 2.5
                             ' becomes 2500.
@@ -234,12 +231,12 @@ Public Class clsDriver
                     '4 = Hz
                 Case 4
 
-                    Select Case CStr(sfondo(1))
+                    Select Case sFondo(1)
 
-                        Case CStr(0)
+                        Case "0"
 
                             instruzione = instruzione + "200Hz"
-                        Case CStr(1)
+                        Case "1"
 
                             instruzione = instruzione + "2000Hz"
                         Case Else
@@ -273,27 +270,27 @@ Public Class clsDriver
                     ' pressure scales.
                     instruzione = "set PressureScale"
 
-                    Select Case CStr(sfondo(1))
+                    Select Case sFondo(1)
 
-                        Case CStr(0)
+                        Case "0"
                             instruzione += " 0"
-                        Case CStr(1)
+                        Case "1"
                             instruzione += " 1"
-                        Case CStr(2)
+                        Case "2"
                             instruzione += " 2"
-                        Case CStr(3)
+                        Case "3"
                             instruzione += " 3"
-                        Case CStr(4)
+                        Case "4"
                             instruzione += " 4"
-                        Case CStr(5)
+                        Case "5"
                             instruzione += " 5"
-                        Case CStr(6)
+                        Case "6"
                             instruzione += " 6"
-                        Case CStr(7)
+                        Case "7"
                             instruzione += " 7"
-                        Case CStr(8)
+                        Case "8"
                             instruzione += " 8"
-                        Case CStr(9)
+                        Case "9"
                             instruzione += " 9"
 
                     End Select
@@ -401,42 +398,42 @@ Public Class clsDriver
 
                     instruzione = "set PressureScale "
 
-                    Select Case CStr(sfondo(1))
+                    Select Case sFondo(1)
 
-                        Case CStr(0)
+                        Case "0"
 
                             instruzione += "10"
 
-                        Case CStr(1)
+                        Case "1"
                             instruzione += "11"
 
-                        Case CStr(2)
+                        Case "2"
                             instruzione += "12"
 
-                        Case CStr(3)
+                        Case "3"
                             instruzione += "13"
 
-                        Case CStr(4)
+                        Case "4"
 
                             instruzione += "14"
 
-                        Case CStr(5)
+                        Case "5"
 
                             instruzione += "15"
 
-                        Case CStr(6)
+                        Case "6"
 
                             instruzione += "16"
 
-                        Case CStr(7)
+                        Case "7"
 
                             instruzione += "17"
 
-                        Case CStr(8)
+                        Case "8"
 
                             instruzione += "18"
 
-                        Case CStr(9)
+                        Case "9"
 
                             instruzione += "19"
 
@@ -449,17 +446,17 @@ Public Class clsDriver
 
                     instruzione = "set PressureScale "
 
-                    Select Case CStr(sfondo(1))
+                    Select Case sFondo(1)
 
-                        Case CStr(0)
+                        Case "0"
 
                             instruzione += "20"
 
-                        Case CStr(1)
+                        Case "1"
 
                             instruzione += "21"
 
-                        Case CStr(2)
+                        Case "2"
 
                             instruzione += "22"
 
@@ -513,7 +510,7 @@ Public Class clsDriver
             End If
 
             ' The temperature scale and ITS are sent only for thermocouple and RTD.
-            If CInt(sfondo(0)) = 6 Or CInt(sfondo(0)) = 7 Then
+            If CInt(sFondo(0)) = 6 Or CInt(sFondo(0)) = 7 Then
                 Select Case tcrtdeng
                     Case 0
                         msgInviare = "set TempScale  C"
@@ -620,8 +617,7 @@ Errore:
         Dim risposta As String
         Dim dummy As String
 
-        ' sFondo stays Nothing until setChn has run its ReDim. VB names are case-insensitive, so
-        ' sfondo and sFondo are the same field.
+        ' sFondo stays Nothing until setChn has run its ReDim.
         If IsNothing(sFondo) Then
 
             Write_File("Not set channel mCal20")
