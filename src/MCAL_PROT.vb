@@ -82,7 +82,6 @@ Friend Class MCAL_PROT
         Dim Response() As Byte
         Dim strTX As String
         Dim strZline As String
-        Dim strRX As String
         Dim sInstruzioneClass As String
 
         sInstruzioneClass = "Tx<" & comando & ">;"
@@ -113,10 +112,7 @@ Friend Class MCAL_PROT
                 sResponse = strZline
             End If
 
-            strRX = strTX
-
-            '--------3B---------
-            Select Case strRX
+            Select Case strTX
                 ' Only an exact "OK" from Tx counts as success. Anything else goes on to another
                 ' try.
                 Case "OK"

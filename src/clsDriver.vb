@@ -489,7 +489,7 @@ Public Class clsDriver
                 ' so "7.010" gives 7 and 10 and selects "p" & (tctype + 1). A version string
                 ' shorter than five characters makes Substring throw; the Catch below logs it and
                 ' the method returns False.
-                If (CInt(ver.Substring(0, 1))) >= 7 And (CInt(ver.Substring(2, 3))) > 0 Then
+                If CInt(ver.Substring(0, 1)) >= 7 And CInt(ver.Substring(2, 3)) > 0 Then
 
                     sPressureChn = "p" & (tctype + 1)
 
@@ -582,7 +582,7 @@ Errore:
 
         ' Sends only when the last setChn configured an output, whatever muxchn is. Otherwise it
         ' returns True without sending anything.
-        If (actualdirection) = 1 Then
+        If actualdirection = 1 Then
 
             If value.ToString.Split(",").Length > 1 Then
 
@@ -832,7 +832,7 @@ Errore:
 
         If ver = "" Then PROT.changeRTSEnable()
 
-        Dim boolNewFw As String
+        Dim boolNewFw As Boolean
 
         boolNewFw = False
 
@@ -844,7 +844,7 @@ Errore:
 
         End If
 
-        If CBool(boolNewFw) Then
+        If boolNewFw Then
 
             If Not PROT.EseguiInstruzione("format " & sPassWord, risposta, dummy) Then dummy = "-99"
 
