@@ -81,10 +81,10 @@ Friend Class MCAL_PROT
         Dim inviaDati() As Byte
         Dim Response() As Byte
         Dim strTX As String
-        Dim strZline As String
-        Dim sInstruzioneClass As String
+        Dim strReply As String
+        Dim sInstruzioneLog As String
 
-        sInstruzioneClass = "Tx<" & comando & ">;"
+        sInstruzioneLog = "Tx<" & comando & ">;"
 
         ' Every command is terminated with a carriage return.
         comando = comando & Chr(13)
@@ -102,14 +102,14 @@ Friend Class MCAL_PROT
 
             ' With no reply buffer, sResponse keeps the value it had before.
             If Not IsNothing(Response) Then
-                strZline = ""
+                strReply = ""
                 ' The last two reply bytes are dropped. A reply of two bytes or fewer gives an
                 ' empty string.
                 For j = 0 To Response.Length - 3
-                    strZline = strZline & Chr(Response(j))
+                    strReply = strReply & Chr(Response(j))
                     Debug.Write(Chr(Response(j)))
                 Next
-                sResponse = strZline
+                sResponse = strReply
             End If
 
             Select Case strTX
@@ -136,11 +136,11 @@ Friend Class MCAL_PROT
             ' set to CH_TIMEOUTRX.
             nretry = nretry + 1
             ' The log text grows with each try's reply and the attempt count.
-            sInstruzioneClass = sInstruzioneClass & "Rx<" & sResponse & ">;" & "volte=" & CStr(nretry)
+            sInstruzioneLog = sInstruzioneLog & "Rx<" & sResponse & ">;" & "volte=" & CStr(nretry)
 
             If nretry = 3 Then
                 Dim sDebug As String
-                sDebug = "ReadFalse:" & sInstruzioneClass
+                sDebug = "ReadFalse:" & sInstruzioneLog
                 Write_File(sDebug)
                 ris = False
                 Exit Do

@@ -186,16 +186,16 @@ Module MdlDeclare
 
         Dim BufLen As Integer
 
-        Dim Datolo As String
+        Dim LCData As String
 
         ' The API writes into this buffer. It starts as null characters, so if nothing is written
         ' the result below is a null character.
-        Datolo = New String(vbNullChar, 2048)
-        BufLen = GetLocaleInfo(GetUserDefaultLCID, LOCALE_SDECIMAL, Datolo, Len(Datolo) - 1)
+        LCData = New String(vbNullChar, 2048)
+        BufLen = GetLocaleInfo(GetUserDefaultLCID, LOCALE_SDECIMAL, LCData, Len(LCData) - 1)
 
         ' Only the first character is returned, so a longer separator is cut to its first
         ' character.
-        GetDecSeparator = Datolo.Substring(0, 1)
+        GetDecSeparator = LCData.Substring(0, 1)
     End Function
 
 End Module

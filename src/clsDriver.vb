@@ -825,10 +825,10 @@ Errore:
         If Not ComPortForEverOpen Then PROT.OpenSerial(2000)
 
         Dim ver As String
-        Dim dummy As String
+        Dim errcode As String
         Dim risposta As String
 
-        PROT.EseguiInstruzione("ver", ver, dummy)
+        PROT.EseguiInstruzione("ver", ver, errcode)
 
         If ver = "" Then PROT.changeRTSEnable()
 
@@ -846,11 +846,11 @@ Errore:
 
         If boolNewFw Then
 
-            If Not PROT.EseguiInstruzione("format " & sPassWord, risposta, dummy) Then dummy = "-99"
+            If Not PROT.EseguiInstruzione("format " & sPassWord, risposta, errcode) Then errcode = "-99"
 
         Else
 
-            dummy = "-999"
+            errcode = "-999"
 
         End If
 
@@ -858,7 +858,7 @@ Errore:
 
         ' Success requires the format exchange to set its errcode to "-1" (CH_OKRESP). "-99" and
         ' "-999" make sure that a failed exchange, or a format that was never sent, returns False.
-        If dummy = "-1" Then
+        If errcode = "-1" Then
 
             Return True
 
