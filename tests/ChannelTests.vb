@@ -1,6 +1,6 @@
 ''' <summary>
-''' Jobs 4, 5 and 7 through clsDriver as the calibration program calls it, the stand-in calibrator on
-''' the other end of the port.
+''' Channel set-up, generating and channel status through clsDriver as the calibration program calls
+''' it, the stand-in calibrator on the other end of the port.
 ''' </summary>
 Public Class ChannelTests
 

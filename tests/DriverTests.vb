@@ -1,6 +1,6 @@
 ''' <summary>
-''' Jobs 1, 2, 3, 8 and 10 through clsDriver as the calibration program calls it, the stand-in
-''' calibrator on the other end of the port.
+''' Serial settings, detection, identification, format and the debug log through clsDriver as the
+''' calibration program calls it, the stand-in calibrator on the other end of the port.
 ''' </summary>
 Public Class DriverTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 6 through clsDriver as the calibration program calls it, the stand-in calibrator answering
+''' Measuring through clsDriver as the calibration program calls it, the stand-in calibrator answering
 ''' "in &lt;port&gt;" with the values each test gives it.
 ''' </summary>
 Public Class MeasureTests
